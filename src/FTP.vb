@@ -90,11 +90,13 @@ Module FTP
     End Function
 
     ''' <summary>
-    ''' Runs a request that returns no data; False when the server refuses it.
+    ''' Runs a request and hands its response to readresponse, where given; False when the server
+    ''' refuses it or the response cannot be read.
     ''' </summary>
-    Private Function runrequest(username As String, password As String, url As String, method As String) As Boolean
+    Private Function runrequest(username As String, password As String, url As String, method As String, Optional readresponse As Action(Of WebResponse) = Nothing) As Boolean
         Try
             Using response = createrequest(username, password, url, method).GetResponse()
+                If readresponse IsNot Nothing Then readresponse(response)
             End Using
         Catch ex As Exception
             Return (False)
@@ -106,20 +108,17 @@ Module FTP
     ''' Lists "ftp://" &amp; ipaddress &amp; path into listing; False when the request fails.
     ''' </summary>
     Public Function GetContentsListing(username As String, password As String, path As String, ipaddress As String, listing As List(Of classfileitem)) As Boolean
-        Try
-            Using response = createrequest(username, password, "ftp://" & ipaddress & path, WebRequestMethods.Ftp.ListDirectoryDetails).GetResponse(),
-                  reader As New StreamReader(response.GetResponseStream())
-                Do
-                    Dim line As String = reader.ReadLine()
-                    If line Is Nothing Then Exit Do
-                    Dim item As classfileitem = parselistingline(line, Now)
-                    If item IsNot Nothing Then listing.Add(item)
-                Loop
-            End Using
-        Catch ex As Exception
-            Return (False)
-        End Try
-        Return (True)
+        Return (runrequest(username, password, "ftp://" & ipaddress & path, WebRequestMethods.Ftp.ListDirectoryDetails,
+                           Sub(response)
+                               Using reader As New StreamReader(response.GetResponseStream())
+                                   Do
+                                       Dim line As String = reader.ReadLine()
+                                       If line Is Nothing Then Exit Do
+                                       Dim item As classfileitem = parselistingline(line, Now)
+                                       If item IsNot Nothing Then listing.Add(item)
+                                   Loop
+                               End Using
+                           End Sub))
     End Function
 
     ''' <summary>
@@ -149,15 +148,12 @@ Module FTP
     ''' Downloads remotepath &amp; filename into localpath &amp; filename in binary.
     ''' </summary>
     Public Function DownloadFile(username As String, password As String, remotepath As String, localpath As String, filename As String) As Boolean
-        Try
-            Using response = createrequest(username, password, remotepath & filename, WebRequestMethods.Ftp.DownloadFile).GetResponse(),
-                  localfile As New FileStream(localpath & filename, FileMode.Create)
-                response.GetResponseStream().CopyTo(localfile)
-            End Using
-        Catch ex As Exception
-            Return (False)
-        End Try
-        Return (True)
+        Return (runrequest(username, password, remotepath & filename, WebRequestMethods.Ftp.DownloadFile,
+                           Sub(response)
+                               Using localfile As New FileStream(localpath & filename, FileMode.Create)
+                                   response.GetResponseStream().CopyTo(localfile)
+                               End Using
+                           End Sub))
     End Function
 
     Public Function DeleteFile(username As String, password As String, remotepath As String, filename As String) As Boolean
