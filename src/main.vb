@@ -208,9 +208,9 @@ Module main
 
             If success Then
 
-                If Directory.Exists(localpath) = False Then
+                If Directory.Exists(localpath & remotepath) = False Then
                     Try
-                        Directory.CreateDirectory(localpath)
+                        Directory.CreateDirectory(localpath & remotepath)
                     Catch ex As Exception
                         Console.WriteLine("Unable to access localpath!")
                         success = False
@@ -721,7 +721,7 @@ Module main
             End If
 
             'remove current directory, check not root. Need to trim last char of selectedfolder.path for directory as this screws RemoveDirectory call
-            If Not selectedfolder.path = "\" And Not selectedfolder.path = "/" Then
+            If Not selectedfolder.path = "\" And Not selectedfolder.path = remotepath Then
                 ' The root folder is never removed; only subfolders emptied by the move are.
                 success = FTP.RemoveDirectory(username, password, "ftp://" & ipaddress & selectedfolder.path.TrimEnd("/"c))
 

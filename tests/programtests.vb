@@ -63,7 +63,7 @@ Public Class programtests
     ''' <summary>
     ''' Starts pyftpdlib over the server folder on a free port and configures the program for it.
     ''' </summary>
-    Private Sub configuresync(operation As String, password As String, verify As String)
+    Private Sub configuresync(operation As String, password As String, remotepath As String, verify As String)
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
@@ -78,7 +78,7 @@ Public Class programtests
                 Threading.Thread.Sleep(100)
             End Try
         Next
-        run(operation, "127.0.0.1:" & port, "instr", password, "/", localfolder, "false", verify)
+        run(operation, "127.0.0.1:" & port, "instr", password, remotepath, localfolder, "false", verify)
     End Sub
 
     <Fact>
@@ -124,7 +124,7 @@ Public Class programtests
         serverfile("a.txt", {1, 2, 3})
         serverfile("sub/b c.dat", {4, 5})
         serverfile("pictures/p.jpg", {6})
-        configuresync("copy", "secret", "false")
+        configuresync("copy", "secret", "/", "false")
         Dim output As String = run()
         Assert.Contains("Synchronization complete.", output)
         Assert.Equal(0, exitcode)
@@ -140,39 +140,38 @@ Public Class programtests
 
     <Fact>
     Public Sub syncmove()
-        serverfile("a.txt", {1, 2, 3})
-        serverfile("sub/b.dat", {4, 5})
-        configuresync("move", "secret", "false")
+        serverfile("data/a.txt", {1, 2, 3})
+        serverfile("data/sub/b.dat", {4, 5})
+        configuresync("move", "secret", "/data/", "false")
         Assert.Contains("Synchronization complete.", run())
-        Assert.Equal({4, 5}, File.ReadAllBytes(Path.Combine(localfolder, "sub", "b.dat")))
-        Assert.True(File.Exists(Path.Combine(localfolder, "a.txt")))
-        Assert.Empty(Directory.GetFileSystemEntries(serverfolder))
-        Assert.True(Directory.Exists(serverfolder))
+        Assert.Equal({4, 5}, File.ReadAllBytes(Path.Combine(localfolder, "data", "sub", "b.dat")))
+        Assert.True(File.Exists(Path.Combine(localfolder, "data", "a.txt")))
+        Assert.Empty(Directory.GetFileSystemEntries(Path.Combine(serverfolder, "data")))
     End Sub
 
     <Fact>
     Public Sub syncverify()
         Dim data() As Byte = {10, 20, 30}
-        serverfile("good.bin", data)
-        serverfile("good.md5", MD5.Create().ComputeHash(data))
-        serverfile("bad.bin", data)
-        serverfile("bad.md5", New Byte(15) {})
-        serverfile("lone.md5", New Byte(15) {})
-        configuresync("copy", "secret", "true")
+        serverfile("data/good.bin", data)
+        serverfile("data/good.md5", MD5.Create().ComputeHash(data))
+        serverfile("data/bad.bin", data)
+        serverfile("data/bad.md5", New Byte(15) {})
+        serverfile("data/lone.md5", New Byte(15) {})
+        configuresync("copy", "secret", "/data/", "true")
         Dim output As String = run()
-        Assert.Contains("/GOOD.BIN : Verifying = PASS", output)
-        Assert.Contains("/BAD.BIN : Verifying = FAIL,", output)
-        Assert.Contains("/LONE.MD5 : ERROR = No file associated", output)
-        Assert.Equal(data, File.ReadAllBytes(Path.Combine(localfolder, "good.bin")))
-        Assert.True(File.Exists(Path.Combine(localfolder, "good.md5")))
-        Assert.False(File.Exists(Path.Combine(localfolder, "bad.bin")))
+        Assert.Contains("/data/GOOD.BIN : Verifying = PASS", output)
+        Assert.Contains("/data/BAD.BIN : Verifying = FAIL,", output)
+        Assert.Contains("/data/LONE.MD5 : ERROR = No file associated", output)
+        Assert.Equal(data, File.ReadAllBytes(Path.Combine(localfolder, "data", "good.bin")))
+        Assert.True(File.Exists(Path.Combine(localfolder, "data", "good.md5")))
+        Assert.False(File.Exists(Path.Combine(localfolder, "data", "bad.bin")))
         Assert.Empty(Directory.GetFileSystemEntries(tempfolder))
     End Sub
 
     <Fact>
     Public Sub wrongpassword()
         serverfile("a.txt", {1})
-        configuresync("copy", "wrong", "false")
+        configuresync("copy", "wrong", "/", "false")
         Dim output As String = run()
         Assert.Contains("Unable to access /, check ipaddress, username and password.", output)
         Assert.Contains("Unable to connect.", output)
