@@ -599,6 +599,8 @@ Module main
                                 If success And operation = "move" Then
                                     Console.WriteLine("  " & selectedfolder.path & datafile.name.ToUpper & " : Removing...")
                                     success = FTP.DeleteFile(username, password, "ftp://" & ipaddress & selectedfolder.path, datafile.name)
+                                    Console.WriteLine("  " & selectedfolder.path & verifyfile.name.ToUpper & " : Removing...")
+                                    success = FTP.DeleteFile(username, password, "ftp://" & ipaddress & selectedfolder.path, verifyfile.name)
                                 End If
 
                             End If

@@ -166,6 +166,11 @@ Public Class programtests
         Assert.True(File.Exists(Path.Combine(localfolder, "data", "good.md5")))
         Assert.False(File.Exists(Path.Combine(localfolder, "data", "bad.bin")))
         Assert.Empty(Directory.GetFileSystemEntries(tempfolder))
+        ' Moving a pair that is already local removes both files from the server.
+        run("operation", "move")
+        Assert.Contains("/data/GOOD.BIN : Exists locally", run())
+        Assert.False(File.Exists(Path.Combine(serverfolder, "data", "good.bin")))
+        Assert.False(File.Exists(Path.Combine(serverfolder, "data", "good.md5")))
     End Sub
 
     <Fact>
