@@ -120,7 +120,7 @@ Module main
                     savesettings()
                 End If
 
-                Environment.ExitCode = ExitCodes.success
+                Environment.ExitCode = If(success, ExitCodes.success, ExitCodes.invalid)
                 Exit Sub
             Else
                 Console.WriteLine("Parameter " & Environment.GetCommandLineArgs(1) & " invalid.")
@@ -132,8 +132,13 @@ Module main
         ElseIf Environment.GetCommandLineArgs.Length = 1 Then
 
             ' With no arguments, the stored settings are shown and the sync below runs.
-            loadsettings()
+            success = loadsettings()
             outputsettings()
+
+            If Not success Then
+                Environment.ExitCode = ExitCodes.invalid
+                Exit Sub
+            End If
 
         ElseIf Environment.GetCommandLineArgs.Length = 2 Then
 
@@ -298,6 +303,7 @@ Module main
                 printpdf = delimitedsetting(6)
                 verify = delimitedsetting(7)
             Else
+                Console.WriteLine("Configuration invalid.")
                 success = False
             End If
 
@@ -458,6 +464,9 @@ Module main
         ' return true if successful sync
 
         Dim success As Boolean = True
+        ' Set when any subfolder or file of this folder fails, so that a later success does not
+        ' hide it.
+        Dim folderfailed As Boolean = False
         Dim status As String = ""
 
         For Each subfolder In selectedfolder.contentfolders
@@ -473,10 +482,12 @@ Module main
 
             If success Then
                 success = syncronisefolder(subfolder, totalfiles, completedfiles)
-                ' Forcing True after the recursive call keeps one failing subfolder from skipping
-                ' its siblings or this folder's own files.
-                success = True
             End If
+
+            ' A failing subfolder is kept in folderfailed, and success starts over so it does not
+            ' skip its siblings or this folder's own files.
+            If Not success Then folderfailed = True
+            success = True
 
         Next
 
@@ -490,7 +501,7 @@ Module main
 
         For Each fileitem As FTP.classfileitem In selectedfolder.contentfiles
 
-            ' Each file starts as successful; earlier failures do not carry over.
+            ' Each file starts as successful; earlier failures are kept in folderfailed.
             success = True
 
             If verify Then
@@ -589,8 +600,12 @@ Module main
                                     ' Remote copies are deleted only after the local copy, and
                                     ' printing where enabled, succeeded.
                                     success = FTP.DeleteFile(username, password, "ftp://" & ipaddress & selectedfolder.path, datafile.name)
-                                    Console.WriteLine("  " & selectedfolder.path & verifyfile.name.ToUpper & " : Moving...")
-                                    success = FTP.DeleteFile(username, password, "ftp://" & ipaddress & selectedfolder.path, verifyfile.name)
+                                    ' The MD5 file stays with its data file when that one could
+                                    ' not be deleted.
+                                    If success Then
+                                        Console.WriteLine("  " & selectedfolder.path & verifyfile.name.ToUpper & " : Moving...")
+                                        success = FTP.DeleteFile(username, password, "ftp://" & ipaddress & selectedfolder.path, verifyfile.name)
+                                    End If
                                 End If
 
                             Else
@@ -599,8 +614,10 @@ Module main
                                 If success And operation = "move" Then
                                     Console.WriteLine("  " & selectedfolder.path & datafile.name.ToUpper & " : Removing...")
                                     success = FTP.DeleteFile(username, password, "ftp://" & ipaddress & selectedfolder.path, datafile.name)
-                                    Console.WriteLine("  " & selectedfolder.path & verifyfile.name.ToUpper & " : Removing...")
-                                    success = FTP.DeleteFile(username, password, "ftp://" & ipaddress & selectedfolder.path, verifyfile.name)
+                                    If success Then
+                                        Console.WriteLine("  " & selectedfolder.path & verifyfile.name.ToUpper & " : Removing...")
+                                        success = FTP.DeleteFile(username, password, "ftp://" & ipaddress & selectedfolder.path, verifyfile.name)
+                                    End If
                                 End If
 
                             End If
@@ -688,6 +705,8 @@ Module main
                 End If
             End If
 
+            If Not success Then folderfailed = True
+
         Next
 
 
@@ -735,7 +754,7 @@ Module main
 
         End If
 
-        Return (success)
+        Return (success And Not folderfailed)
 
     End Function
 
@@ -860,7 +879,6 @@ Module main
                 System.IO.File.SetLastWriteTime(localpath & fileitem.name, fileitem.datetime)
             Catch ex As Exception
                 success = False
-                Stop
             End Try
         End If
 

@@ -136,6 +136,12 @@ Public Class programtests
         output = run()
         Assert.Contains("/A.TXT : Exists locally", output)
         Assert.DoesNotContain("Transferring", output)
+        ' A file that fails, here with a local folder in its place, fails the run though a later file
+        ' in its folder succeeds.
+        Directory.CreateDirectory(Path.Combine(localfolder, "sub", "a.txt"))
+        serverfile("sub/a.txt", {7})
+        Assert.Contains("An error occured.", run())
+        Assert.Equal(1, exitcode)
     End Sub
 
     <Fact>
@@ -147,6 +153,14 @@ Public Class programtests
         Assert.Equal({4, 5}, File.ReadAllBytes(Path.Combine(localfolder, "data", "sub", "b.dat")))
         Assert.True(File.Exists(Path.Combine(localfolder, "data", "a.txt")))
         Assert.Empty(Directory.GetFileSystemEntries(Path.Combine(serverfolder, "data")))
+        ' A subfolder whose local folder cannot be made, here for a file in its place, fails alone:
+        ' the one after it is still moved.
+        File.WriteAllBytes(Path.Combine(localfolder, "data", "sa"), {})
+        serverfile("data/sa/x.txt", {7})
+        serverfile("data/sb/y.txt", {8})
+        Assert.Contains("An error occured.", run())
+        Assert.Equal({8}, File.ReadAllBytes(Path.Combine(localfolder, "data", "sb", "y.txt")))
+        Assert.False(Directory.Exists(Path.Combine(serverfolder, "data", "sb")))
     End Sub
 
     <Fact>
