@@ -761,9 +761,9 @@ Module main
     ''' <summary>
     ''' Wraps both paths in FileInfo and defers to the FileInfo overload.
     ''' </summary>
-    Private Function testfile(ByRef fileToVerfiy As String, ByRef filehash As String, ByRef result As String) As enumverifystatus
+    Private Function testfile(ByRef fileToVerify As String, ByRef filehash As String, ByRef result As String) As enumverifystatus
 
-        Dim newFileToVerify As New FileInfo(fileToVerfiy)
+        Dim newFileToVerify As New FileInfo(fileToVerify)
         Dim newfilehash As New FileInfo(filehash)
 
         Return (testfile(newFileToVerify, newfilehash, result))
@@ -788,8 +788,8 @@ Module main
             success = False
         End Try
 
-        Dim hash As String = ""
-        Dim folder As String = ""
+        Dim storedhash As String = ""
+        Dim computedhash As String = ""
 
         If success Then
             ' The hash file must hold exactly 16 raw bytes, the binary MD5 digest; a digest
@@ -797,8 +797,7 @@ Module main
             ' status unknown.
             If fsFileHash.Length = 16 Then
                 Try
-                    ' &HF + 1 is 16 bytes, the full digest.
-                    fsFileHash.Read(bFileHash, 0, &HF + 1)
+                    fsFileHash.Read(bFileHash, 0, 16)
                     fsFileHash.Close()
 
                     Dim md5s As MD5 = MD5.Create
@@ -807,28 +806,26 @@ Module main
                     bFileToHash = md5s.ComputeHash(fsFileHash)
 
                     ' Every byte is compared; any mismatch marks the file bad.
-                    For count As Integer = &H0 To &HF
+                    For count As Integer = 0 To 15
                         If Not (bFileToHash(count) = bFileHash(count)) Then
                             status = enumverifystatus.bad
                         End If
 
                     Next
 
-                    ' hash holds the stored digest and folder the computed one, both for the
-                    ' result text.
-                    hash = FormatMd5Hash(bFileHash)
-                    folder = FormatMd5Hash(bFileToHash)
+                    storedhash = FormatMd5Hash(bFileHash)
+                    computedhash = FormatMd5Hash(bFileToHash)
 
                 Catch ex As Exception
                     status = enumverifystatus.unknown
-                    hash = "unable to access file"
-                    folder = "checksum not calculated"
+                    storedhash = "unable to access file"
+                    computedhash = "checksum not calculated"
 
                 End Try
             Else
                 status = enumverifystatus.unknown
-                hash = "incorrect length"
-                folder = "checksum not calculated"
+                storedhash = "incorrect length"
+                computedhash = "checksum not calculated"
 
             End If
             fsFileHash.Close()
@@ -839,7 +836,7 @@ Module main
         Else
             result = "fail"
         End If
-        result = result & "," & hash & "," & folder
+        result = result & "," & storedhash & "," & computedhash
 
         Return (status)
 
