@@ -523,8 +523,8 @@ Module main
                     Next
 
                     If extensioncount = 2 Then
-                        Dim verifyfilepath As String
-                        Dim movefilepath As String
+                        Dim datafilepath As String
+                        Dim hashfilepath As String
 
 
                         ' get remote files
@@ -539,12 +539,10 @@ Module main
                         ' test and report
                         If success Then
 
-                            ' verifyfilepath holds the data file and movefilepath the MD5 file,
-                            ' matching testfile's parameter order: file to check, then hash file.
-                            verifyfilepath = quarantinepath & datafile.name
-                            movefilepath = quarantinepath & verifyfile.name
+                            datafilepath = quarantinepath & datafile.name
+                            hashfilepath = quarantinepath & verifyfile.name
 
-                            If testfile(verifyfilepath, movefilepath, status) = enumverifystatus.good Then
+                            If testfile(datafilepath, hashfilepath, status) = enumverifystatus.good Then
                                 ' good
                                 Console.WriteLine(" = PASS")
                             Else
@@ -579,13 +577,13 @@ Module main
 
                                 Try
                                     File.Copy(quarantinepath & datafile.name, localpath & selectedfolder.path & "\" & datafile.name, True)
-                                Catch ex1 As Exception
+                                Catch ex As Exception
                                     success = False
                                 End Try
 
                                 Try
                                     File.Copy(quarantinepath & verifyfile.name, localpath & selectedfolder.path & "\" & verifyfile.name, True)
-                                Catch ex2 As Exception
+                                Catch ex As Exception
                                     success = False
                                 End Try
 
@@ -629,7 +627,7 @@ Module main
                                     ' Quarantine copies are cleared per pair so the folder does
                                     ' not grow during a long run.
                                     File.Delete(quarantinepath & datafile.name)
-                                Catch ex1 As Exception
+                                Catch ex As Exception
                                     success = False
                                 End Try
                             End If
@@ -637,7 +635,7 @@ Module main
                             If success Then
                                 Try
                                     File.Delete(quarantinepath & verifyfile.name)
-                                Catch ex1 As Exception
+                                Catch ex As Exception
                                     success = False
                                 End Try
                             End If
@@ -660,18 +658,16 @@ Module main
                 datafile = fileitem
 
                 Dim localpathfile As String = localpath & selectedfolder.path & "/" & datafile.name
-                Dim localtime2 As Date
-                Dim localsize2 As Long
 
                 If File.Exists(localpathfile) Then
                     Dim currenttime = File.GetLastWriteTime(localpathfile)
-                    localtime2 = New Date(currenttime.Year, currenttime.Month, currenttime.Day, currenttime.Hour, currenttime.Minute, 0)
-                    localsize2 = My.Computer.FileSystem.GetFileInfo(localpathfile).Length
+                    localtime = New Date(currenttime.Year, currenttime.Month, currenttime.Day, currenttime.Hour, currenttime.Minute, 0)
+                    localsize = My.Computer.FileSystem.GetFileInfo(localpathfile).Length
                 Else
-                    localsize2 = 0
+                    localsize = 0
                 End If
 
-                If Not File.Exists(localpathfile) OrElse datafile.datetime > localtime2 OrElse datafile.size <> localsize2 Then
+                If Not File.Exists(localpathfile) OrElse datafile.datetime > localtime OrElse datafile.size <> localsize Then
                     '   copy files to localpath if file doesn't exist or is newer or size is different
                     '   printpdf
 
@@ -715,14 +711,14 @@ Module main
         If success And operation = "move" Then
 
             If verify Then
-                Dim removeextensions As New List(Of String)
+                Dim missingmd5files As New List(Of String)
 
                 For Each itmF As FTP.classfileitem In selectedfolder.contentfiles
 
                     Dim hasmd5 As Boolean = False
 
                     ' Lists data files that have no matching MD5 file. Entries collected in
-                    ' removeextensions are only reported.
+                    ' missingmd5files are only reported.
                     If Not itmF.fileextension.ToUpper = "MD5" Then
                         For Each itmC As FTP.classfileitem In selectedfolder.contentfiles
                             If itmF.filewithoutextension & ".MD5" = itmC.name.ToUpper Then
@@ -731,12 +727,12 @@ Module main
                         Next
 
                         If Not hasmd5 Then
-                            removeextensions.Add(itmF.name)
+                            missingmd5files.Add(itmF.name)
                         End If
                     End If
                 Next
 
-                For Each itm As String In removeextensions
+                For Each itm As String In missingmd5files
                     Console.WriteLine("  " & selectedfolder.path & itm.ToUpper & " : ERROR = Missing MD5 file")
                 Next
             End If
