@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Text
-Imports System.Security
 Imports System.Security.Cryptography
 
 Module main
@@ -11,10 +10,10 @@ Module main
     Public Enum ExitCodes
 
         '''<summary>success</summary>
-        success = &H0
+        success = 0
 
         '''<summary>invalid</summary>
-        invalid = &H1
+        invalid = 1
     End Enum
 
     Dim operation As String = ""
@@ -26,11 +25,6 @@ Module main
     Dim printpdf As String = ""
     Dim verify As String = ""
     Dim quarantinepath As String = ""
-
-    ''' <summary>
-    ''' Character code of the tab that separates stored settings.
-    ''' </summary>
-    Const HT = 9
 
     Enum enumverifystatus As Byte
         unknown = 0
@@ -291,7 +285,7 @@ Module main
 
             ' Fields are tab separated in the same order savesettings writes them. A tab inside
             ' any value changes the field count and makes loading fail.
-            Dim delimitedsetting() As String = decryptedsetting.Split(Chr(HT))
+            Dim delimitedsetting() As String = decryptedsetting.Split(vbTab)
 
             If delimitedsetting.Length = 8 Then
                 operation = delimitedsetting(0)
@@ -869,7 +863,7 @@ Module main
             Try
                 ' The local write time is set to the remote listing time, so the next run's time
                 ' comparison sees an unchanged file as current.
-                System.IO.File.SetLastWriteTime(localpath & fileitem.name, fileitem.datetime)
+                File.SetLastWriteTime(localpath & fileitem.name, fileitem.datetime)
             Catch ex As Exception
                 success = False
             End Try
